@@ -16,7 +16,7 @@ Namespace PdfMerge
 <Category("Altador Toolkit")>
 <DisplayName("PDF Merge")>
 <Description("Custom workflow activity to merge PDF attachments into a single PDF. Version 10.0.2  Copyright 2013-2020 Altador LLC")>
-<DefaultProperty(LicenseDialogPropertyName)>
+<DefaultProperty(PdfMergeActivityProxy.LicenseDialogPropertyName)>
 <ActivityKeywords("pdf", "merge")>
 <DynamicActivityImage("PdfMerge.ico", True)>
 Public Class PdfMergeActivityProxy
@@ -27,7 +27,7 @@ Public Class PdfMergeActivityProxy
     ''' These constants must spell the runtime property names exactly. They drive GetProperty,
     ''' SetProperty, Publish, serialization and validation alike.
     ''' </summary>
-    Protected Const LicenseDialogPropertyName As String = "LicenseDialog"
+    Protected Friend Const LicenseDialogPropertyName As String = "LicenseDialog"
     Protected Const StartingPageCountPropertyName As String = "StartingPageCount"
     Protected Const PagesAddedPropertyName As String = "PagesAdded"
 

@@ -166,7 +166,7 @@ Public Class PdfMergeActivity
                     End If
                     sourceDocument = database.GetEntryByID(options.SecondEntry.Id)
 
-                    If sourceDocument.ElectFile.IsEmpty Or sourceDocument.ElectFile.Extension <> "pdf" Then
+                    If sourceDocument.ElectFile.IsEmpty Or Not String.Equals(sourceDocument.ElectFile.Extension, "pdf", StringComparison.OrdinalIgnoreCase) Then
                         Throw New Exception("Source document must have a PDF attachment.")
                     End If
 
@@ -181,7 +181,7 @@ Public Class PdfMergeActivity
                                 ' The target's own pages are kept only when it already has a PDF
                                 ' attachment. Otherwise the saved file holds just the source pages
                                 ' and the starting page count stays 0.
-                                If Not targetDocument.ElectFile.IsEmpty AndAlso targetDocument.ElectFile.Extension = "pdf" Then
+                                If Not targetDocument.ElectFile.IsEmpty AndAlso String.Equals(targetDocument.ElectFile.Extension, "pdf", StringComparison.OrdinalIgnoreCase) Then
                                     copyToStart = CopyPDF(targetDocument, pdfSmartCopier)
                                 End If
                                 pagesCopied = CopyPDF(sourceDocument, pdfSmartCopier)

@@ -113,8 +113,8 @@ Public Class PdfMergeActivity
         ' The indexes follow the order OnExecute adds its results: 0 is the ActivityResults
         ' object, 1 is the starting page count and 2 is the pages added. Reordering the Add calls
         ' there means changing these indexes too.
-        Me.StartingPageCount = CInt(CType(results.ResultObjects, List(Of Object))(1))
-        Me.PagesAdded = CInt(CType(results.ResultObjects, List(Of Object))(2))
+        Me.StartingPageCount = CInt(results.ResultObjects(1))
+        Me.PagesAdded = CInt(results.ResultObjects(2))
         Dim targetResults As ActivityResults = results.GetFirstResult(Of ActivityResults)()
         If targetResults IsNot Nothing Then
 
@@ -235,7 +235,7 @@ Public Class PdfMergeActivity
             Dim docExporter As New DocumentExporter
             docExporter.Format = Document_Format.DOCUMENT_FORMAT_ELECTRONICFILE
             docExporter.SourceDocument = sourceDocument
-            Using pdfReader As New iTextSharp.text.pdf.PdfReader(CType(docExporter.Export(), Byte()))
+            Using pdfReader As New iTextSharp.text.pdf.PdfReader(docExporter.Export())
                 pagesCopied = pdfReader.NumberOfPages()
                 pdfCopier.AddDocument(pdfReader)
             End Using

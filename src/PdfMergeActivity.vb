@@ -144,7 +144,7 @@ Public Class PdfMergeActivity
             Dim targetDocument As LFDocument
             Dim sourceDocument As LFDocument
             Dim targetResults As New ActivityResults()
-            Dim copyToStart As Integer = 0
+            Dim startingPageCount As Integer = 0
             Dim pagesCopied As Integer = 0
 
             Using connection As ConnectionWrapper = OpenConnection90(options.AuthenticationInformation)
@@ -182,7 +182,7 @@ Public Class PdfMergeActivity
                                 ' attachment. Otherwise the saved file holds just the source pages
                                 ' and the starting page count stays 0.
                                 If Not targetDocument.ElectFile.IsEmpty AndAlso String.Equals(targetDocument.ElectFile.Extension, "pdf", StringComparison.OrdinalIgnoreCase) Then
-                                    copyToStart = CopyPDF(targetDocument, pdfSmartCopier)
+                                    startingPageCount = CopyPDF(targetDocument, pdfSmartCopier)
                                 End If
                                 pagesCopied = CopyPDF(sourceDocument, pdfSmartCopier)
                                 If pdfDocument IsNot Nothing Then
@@ -221,7 +221,7 @@ Public Class PdfMergeActivity
             ' the Try lands there, and the page counts keep whatever was set before it.
             targetResults.Success = targetResults.ErrorList.Count = 0
             results.Add(targetResults)
-            results.Add(copyToStart)
+            results.Add(startingPageCount)
             results.Add(pagesCopied)
         End Sub
 

@@ -1,5 +1,5 @@
-''' <summary>One test for each job of the plug-in, through the host stand-in of stubs/.</summary>
-Public Class JobTests
+''' <summary>Tests of the plug-in's designer and server sides, through the host stand-in of stubs/.</summary>
+Public Class PdfMergeTests
     Private Shared Function NewProxy() As PdfMergeActivityProxy
         Return New PdfMergeActivityProxy With {.TargetEntry = New EntryInformation82(2), .EntryInformation = New EntryInformation82(1),
             .LicenseDialog = "shown", .StartingPageCount = 4, .PagesAdded = 5}
